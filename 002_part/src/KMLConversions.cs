@@ -1,6 +1,6 @@
 using System;
-using SharpMap.CoordinateSystems;
-using SharpMap.CoordinateSystems.Transformations;
+using ProjNet.CoordinateSystems;
+using ProjNet.CoordinateSystems.Transformations;
 using SharpMap;
 
 
@@ -316,9 +316,9 @@ public class KMLConversions
             + doublequotes
             + "]]";
         CoordinateSystemFactory sourceCSF = new CoordinateSystemFactory();
-        ICoordinateSystem sourceCS = SridReader.GetCSbyID(epsg);
+        CoordinateSystem sourceCS = SridReader.GetCSbyID(epsg);
         CoordinateSystemFactory factory = new CoordinateSystemFactory();
-        ICoordinateSystem fage = factory.CreateFromWkt(testme);
+        CoordinateSystem fage = factory.CreateFromWkt(testme);
         CoordinateTransformationFactory ctfac = new CoordinateTransformationFactory();
         // The target is the WGS 84 system built from the text above. The source system comes from
         // the EPSG code, so the same code always yields the same transform pair.
