@@ -4,7 +4,7 @@ Public Class Form1
     ''' One Try covers all three steps: a failure skips the steps after it, is shown, and the form
     ''' still closes.
     ''' </summary>
-    Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.Closing
+    Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Try
             MainControl1.SaveMap()
             MainControl1.KillPort()
