@@ -125,6 +125,11 @@ public class TourOutput
             oELChild.InnerXml = duration;
             oEl.AppendChild(oELChild);
 
+            //gx:flyToMode element
+            oELChild = oXMLDoc.CreateElement("gx", "flyToMode", "urn:google-kml");
+            oELChild.InnerXml = flymode;
+            oEl.AppendChild(oELChild);
+
             //Write flyto element
             if (flyType == "camera")
                 oELChild = oXMLDoc.CreateElement("Camera");
@@ -219,7 +224,7 @@ public class TourOutput
         }
         catch
         {
-            return true;
+            return false;
         }
     }
 
