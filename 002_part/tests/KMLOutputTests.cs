@@ -5,22 +5,9 @@ using System.Linq;
 using System.Xml;
 using Xunit;
 
-public class KMLOutputTests : IDisposable
+public class KMLOutputTests : KmlFile
 {
-    private readonly string dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName;
     private readonly KMLOutput kml = new KMLOutput();
-    private readonly string file;
-
-    public KMLOutputTests()
-    {
-        file = Path.Combine(dir, "map.kml");
-        Assert.True(kml.CreateKML(file, "", "Search"));
-    }
-
-    public void Dispose()
-    {
-        Directory.Delete(dir, true);
-    }
 
     private XmlDocument Read()
     {

@@ -4,22 +4,9 @@ using System.Linq;
 using System.Xml;
 using Xunit;
 
-public class TourOutputTests : IDisposable
+public class TourOutputTests : KmlFile
 {
-    private readonly string dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName;
     private readonly TourOutput tour = new TourOutput();
-    private readonly string file;
-
-    public TourOutputTests()
-    {
-        file = Path.Combine(dir, "tour.kml");
-        new KMLOutput().CreateKML(file, "", "Search");
-    }
-
-    public void Dispose()
-    {
-        Directory.Delete(dir, true);
-    }
 
     [Fact]
     public void ATourFliesByCameraAndLookAtThenWaitsAndReadsBackAfterCleanKml()
