@@ -20,7 +20,7 @@ namespace SharpMap
             {
                 int split = line.IndexOf(';');
                 if (split > 0 && line.Substring(0, split) == id.ToString())
-                    return (CoordinateSystem)new CoordinateSystemFactory().CreateFromWkt(line.Substring(split + 1));
+                    return new CoordinateSystemFactory().CreateFromWkt(line.Substring(split + 1));
             }
             return null;
         }
