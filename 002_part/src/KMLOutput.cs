@@ -561,9 +561,8 @@ public class KMLOutput
 
                         //Write description element
                         oELDesc = oXMLDoc.CreateElement("description");
-                        // The description goes in through InnerXml, so markup in column 4 becomes
-                        // child nodes. Malformed markup throws and ends the point loop with false.
-                        oELDesc.InnerXml = desc;
+                        // The description goes in as text, so '&' and '<' in column 4 are escaped.
+                        oELDesc.InnerText = desc;
                         oELPlacemark.AppendChild(oELDesc);
 
                         oEl = oXMLDoc.CreateElement("visibility");
@@ -656,7 +655,7 @@ public class KMLOutput
                     try
                     {
                         oELDesc = oXMLDoc.CreateElement("description");
-                        oELDesc.InnerXml = desc;
+                        oELDesc.InnerText = desc;
                         oELPlacemark.AppendChild(oELDesc);
                     }
                     catch (Exception err)
@@ -750,7 +749,7 @@ public class KMLOutput
                     try
                     {
                         oELDesc = oXMLDoc.CreateElement("description");
-                        oELDesc.InnerXml = desc;
+                        oELDesc.InnerText = desc;
                         oELPlacemark.AppendChild(oELDesc);
                     }
                     catch (Exception err)

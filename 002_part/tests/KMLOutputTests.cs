@@ -29,7 +29,7 @@ public class KMLOutputTests : KmlFile
             rows[i, 1] = (-122 - i).ToString();
             rows[i, 2] = "0";
             rows[i, 3] = flags[i].ToString();
-            rows[i, 4] = "row " + i;
+            rows[i, 4] = "Trail & road " + i;
             rows[i, 5] = "name " + i;
             rows[i, 6] = "st";
         }
@@ -96,6 +96,7 @@ public class KMLOutputTests : KmlFile
         XmlElement[] placemarks = teams.ChildNodes.OfType<XmlElement>().Where(e => e.Name == "Placemark").ToArray();
         Assert.Equal(3, placemarks.Length);
         Assert.Equal("name 1", placemarks[1]["name"].InnerText);
+        Assert.Equal("Trail & road 1", placemarks[1]["description"].InnerText);
         Assert.Equal("#st", placemarks[1]["styleUrl"].InnerText);
         Assert.Equal("-123,46,0", placemarks[1]["Point"]["coordinates"].InnerText);
     }
@@ -110,7 +111,11 @@ public class KMLOutputTests : KmlFile
         Assert.Equal("Document", doc.GetElementsByTagName("Folder")[0].ParentNode.Name);
         Assert.Equal(new[] { "-122,45,0 -123,46,0 -124,47,0 ", "-125,48,0 -126,49,0 " },
             doc.GetElementsByTagName("coordinates").Cast<XmlNode>().Select(c => c.InnerText));
-        Assert.All(doc.GetElementsByTagName("Placemark").Cast<XmlNode>(), p => Assert.Equal("name 0", p["name"].InnerText));
+        Assert.All(doc.GetElementsByTagName("Placemark").Cast<XmlNode>(), p =>
+        {
+            Assert.Equal("name 0", p["name"].InnerText);
+            Assert.Equal("Trail & road 0", p["description"].InnerText);
+        });
     }
 
     [Fact]
