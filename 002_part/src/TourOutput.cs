@@ -208,11 +208,10 @@ public class TourOutput
             //Select Elements to add element to
             XmlNode oPlaylist = FindPlaylist(oXMLDoc, nsmgr, name);
 
-            // The name is given with the gx prefix and no namespace URI, unlike the FlyTo step,
-            // which states the URI.
-            oELChild = oXMLDoc.CreateElement("gx:Wait");
+            // Like the FlyTo step, the wait is in the gx namespace.
+            oELChild = oXMLDoc.CreateElement("gx:Wait", "urn:google-kml");
             oPlaylist.AppendChild(oELChild);
-            oELChild2 = oXMLDoc.CreateElement("gx:duration");
+            oELChild2 = oXMLDoc.CreateElement("gx:duration", "urn:google-kml");
             oELChild.AppendChild(oELChild2);
             // dur is the pause length in seconds, placed in the same playlist between the fly
             // steps already written.

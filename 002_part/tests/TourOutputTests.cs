@@ -23,7 +23,7 @@ public class TourOutputTests : KmlFile
         Assert.Equal("Sweep", ((XmlElement)playlist).GetAttribute("id"));
         Assert.Equal("Sweep", playlist.ParentNode["name"].InnerText);
         XmlNode[] steps = playlist.ChildNodes.Cast<XmlNode>().ToArray();
-        Assert.Equal(new[] { "name", "gx:FlyTo", "gx:FlyTo", "Wait" }, steps.Select(s => s.Name));
+        Assert.Equal(new[] { "name", "gx:FlyTo", "gx:FlyTo", "gx:Wait" }, steps.Select(s => s.Name));
         Assert.Equal(new[] { "gx:duration", "gx:flyToMode", "Camera" }, steps[1].ChildNodes.Cast<XmlNode>().Select(s => s.Name));
         Assert.Equal("smooth", steps[1].ChildNodes[1].InnerText);
         Assert.Equal("absolute", steps[1]["Camera"]["altitudeMode"].InnerText);
@@ -31,6 +31,7 @@ public class TourOutputTests : KmlFile
         Assert.Equal("bounce", steps[2].ChildNodes[1].InnerText);
         Assert.Equal("relative", steps[2]["LookAt"]["altitudeMode"].InnerText);
         Assert.Equal("500", steps[2]["LookAt"]["range"].InnerText);
+        Assert.Equal("gx:duration", steps[3].FirstChild.Name);
         Assert.Equal("2", steps[3].InnerText);
     }
 
