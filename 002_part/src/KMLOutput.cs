@@ -117,8 +117,8 @@ public class KMLOutput
             oElIconStyle.AppendChild(oElIcon);
 
             oElHref = oXMLDoc.CreateElement("href");
-            // The highlight style takes icon.
-            oElHref.InnerXml = icon;
+            // The highlight style takes hicon.
+            oElHref.InnerXml = hicon;
             oElIcon.AppendChild(oElHref);
 
             //style map
@@ -176,8 +176,8 @@ public class KMLOutput
             oElIconStyle.AppendChild(oElIcon);
 
             oElHref = oXMLDoc.CreateElement("href");
-            // The normal style takes hicon.
-            oElHref.InnerXml = hicon;
+            // The normal style takes icon.
+            oElHref.InnerXml = icon;
             oElIcon.AppendChild(oElHref);
 
             // Save rewrites the whole file from the loaded document. Calling this again with the
