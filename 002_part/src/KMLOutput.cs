@@ -689,9 +689,8 @@ public class KMLOutput
                     //Add coordinates
                     try
                     {
-                        // If no -9999 flag is reached before the table ends, the index goes out of
-                        // range. The catch reports it and moves on to the next feature with the
-                        // placemark's coordinates left empty.
+                        // If no -9999 flag is reached before the table ends, or a flag is not a
+                        // number, the catch reports it and returns false without saving.
                         while (LineStatus != -9999)
                         {
                             X_Coord = Coords[coord_cntr, 0];
@@ -711,6 +710,7 @@ public class KMLOutput
                     catch (Exception err)
                     {
                         MessageBox.Show("Add coordinates Error: " + err.Message);
+                        return false;
                     }
                 }
             }
