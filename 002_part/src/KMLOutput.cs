@@ -13,12 +13,13 @@ public class KMLOutput
     public bool CreateKML(string Out, string KMLDescription, string name)
     {
         // Any failure returns false and shows no message, unlike CreateFolder and WriteFeatures.
+        XmlTextWriter oXW = null;
         try
         {
             // Creates or overwrites the file at Out, so any content already there is lost. Every
             // other method in this class loads this file again and appends to its Document
             // element.
-            XmlTextWriter oXW = new XmlTextWriter(Out, System.Text.Encoding.UTF8);
+            oXW = new XmlTextWriter(Out, System.Text.Encoding.UTF8);
             oXW.WriteStartDocument();
             oXW.WriteWhitespace(Environment.NewLine);
             //create KML root element
@@ -52,6 +53,15 @@ public class KMLOutput
         }
         catch
         {
+            // Close releases the file even when the text left in the writer can't be written.
+            try
+            {
+                if (oXW != null)
+                    oXW.Close();
+            }
+            catch
+            {
+            }
             return false;
         }
     }
