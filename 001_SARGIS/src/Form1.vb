@@ -1,14 +1,17 @@
 Public Class Form1
 
     ''' <summary>
-    ''' One Try covers all three steps: a failure skips the steps after it, is shown, and the form
-    ''' still closes.
+    ''' KillPort and ClearWMSTemp run even when SaveMap fails; a failure in KillPort skips
+    ''' ClearWMSTemp. Any failure is shown, and the form still closes.
     ''' </summary>
     Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Try
-            MainControl1.SaveMap()
-            MainControl1.KillPort()
-            MainControl1.ClearWMSTemp()
+            Try
+                MainControl1.SaveMap()
+            Finally
+                MainControl1.KillPort()
+                MainControl1.ClearWMSTemp()
+            End Try
         Catch ex As Exception
             MsgBox(ex.Message & vbNewLine & ex.StackTrace)
 
