@@ -39,9 +39,9 @@ public class KMLConversions
         frac_remain_g = System.Math.Floor(frac_g);
         frac_remain_b = System.Math.Floor(frac_b);
         // The remainder is the low hex digit. For example, 200 % 16 is 8.
-        dig_fin_r = System.Convert.ToInt32(r % 16);
-        dig_fin_g = System.Convert.ToInt32(g % 16);
-        dig_fin_b = System.Convert.ToInt32(b % 16);
+        dig_fin_r = r % 16;
+        dig_fin_g = g % 16;
+        dig_fin_b = b % 16;
         // Each digit is written in uppercase, and each variable keeps its "0" default unless one
         // of these branches sets it.
         if (frac_remain_r <= 9)
@@ -249,12 +249,12 @@ public class KMLConversions
     /// </summary>
     public double[] Proj2WGS(double east, double north, int epsg)
     {
-        String testme;
+        String wgs84Wkt;
         // Character 34 is the double quote, which the WKT text needs around every name.
         char doublequotes = Convert.ToChar(34);
         // The TOWGS84 shift is all zeros because this datum is already WGS 84. The degree unit is
         // pi/180 radians.
-        testme = "GEOGCS["
+        wgs84Wkt = "GEOGCS["
             + doublequotes
             + "WGS 84"
             + doublequotes
@@ -315,21 +315,18 @@ public class KMLConversions
             + "4326"
             + doublequotes
             + "]]";
-        CoordinateSystemFactory sourceCSF = new CoordinateSystemFactory();
         CoordinateSystem sourceCS = SridReader.GetCSbyID(epsg);
         CoordinateSystemFactory factory = new CoordinateSystemFactory();
-        CoordinateSystem fage = factory.CreateFromWkt(testme);
+        CoordinateSystem wgs84CS = factory.CreateFromWkt(wgs84Wkt);
         CoordinateTransformationFactory ctfac = new CoordinateTransformationFactory();
         // The target is the WGS 84 system built from the text above. The source system comes from
         // the EPSG code, so the same code always yields the same transform pair.
-        ICoordinateTransformation trans = ctfac.CreateFromCoordinateSystems(sourceCS, fage);
+        ICoordinateTransformation trans = ctfac.CreateFromCoordinateSystems(sourceCS, wgs84CS);
         // The array has a third slot for height, which stays 0. Index 0 holds easting and index 1
         // holds northing, and the result keeps that x/y order, which is longitude then latitude.
-        double[] pari = new double[3];
-        pari[0] = east;
-        pari[1] = north;
-        double[] pato;
-        pato = trans.MathTransform.Transform(pari);
-        return pato;
+        double[] sourcePoint = new double[3];
+        sourcePoint[0] = east;
+        sourcePoint[1] = north;
+        return trans.MathTransform.Transform(sourcePoint);
     }
 }
