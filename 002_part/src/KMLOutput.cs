@@ -82,7 +82,7 @@ public class KMLOutput
             // With a null resolver, Load never fetches external DTDs or entities while reading the
             // file.
             oXMLDoc.XmlResolver = null;
-            XmlElement oEl, oELParent, oElIconStyle, oElLabelStyle, oElScale, oElIcon, oElHref,
+            XmlElement oEl, oElIconStyle, oElLabelStyle, oElScale, oElIcon, oElHref,
                         oELMapStyle, oELMapPair, oELMapKey, oELMap, oELColor;
 
             // The file must already exist and contain a Document element. If it does not, oDocs[0]
@@ -208,12 +208,9 @@ public class KMLOutput
         {
             XmlDocument oXMLDoc = new XmlDocument();
             oXMLDoc.XmlResolver = null;
-            XmlElement oEl, oELParent, oElLineStyle, oElLineWidth, oElHex, oElStyleMap, oElMapPair, oElMapKey, oElUrl;
+            XmlElement oEl, oElLineStyle, oElLineWidth, oElHex, oElStyleMap, oElMapPair, oElMapKey, oElUrl;
             oXMLDoc.Load(Out);
 
-            XmlNamespaceManager nsmgr;
-            nsmgr = new XmlNamespaceManager(oXMLDoc.NameTable);
-            nsmgr.AddNamespace("ge", "http://earth.google.com/kml/2.0/");
             // This uses the same _HL / _NORM naming as the point styles, so one base name should
             // not be reused across style kinds.
             string HlName = lnStyleName + "_HL";
@@ -300,7 +297,7 @@ public class KMLOutput
         {
             XmlDocument oXMLDoc = new XmlDocument();
             oXMLDoc.XmlResolver = null;
-            XmlElement oEl, oELParent, oElLineStyle, oElLineWidth, oElHex, oElStyleMap, oElMapPair,
+            XmlElement oEl, oElLineStyle, oElLineWidth, oElHex, oElStyleMap, oElMapPair,
                         oElMapKey, oElUrl, oElPolyStyle, oElFill;
 
             oXMLDoc.Load(Out);
@@ -409,7 +406,7 @@ public class KMLOutput
         // false.
         XmlDocument oXMLDoc = new XmlDocument();
         oXMLDoc.XmlResolver = null;
-        XmlElement oEl, oELParent, oELFolder, oELName, oELOpen;
+        XmlElement oELFolder, oELName, oELOpen;
 
         try
         {
@@ -447,7 +444,6 @@ public class KMLOutput
         //Indicates whether another line has started or not
         string X_Coord = "0";
         string Y_Coord = "0";
-        string SysDesc = null;
         string Z_Coord = "0";
         int LineStatus = 0;
         int PartCounter = 0;
@@ -458,13 +454,11 @@ public class KMLOutput
 
         XmlDocument oXMLDoc = new XmlDocument();
         oXMLDoc.XmlResolver = null;
-        XmlElement oEl, oELParent, oELName, oELDesc, oELPlacemark, oELPoint, oELCoord, oELVis,
-            oELExtrude, oELMultiGeom, oELPoly, oELOuterBound, oElLinearRing, oELLine, oElcoords,
-            oELStyle, oELFolder, oELParFolder, oELLabel, oELOpen;
+        XmlElement oEl, oELName, oELDesc, oELPlacemark, oELPoint, oELCoord,
+            oELExtrude, oELPoly, oELOuterBound, oElLinearRing, oELLine, oElcoords,
+            oELStyle, oELFolder, oELOpen;
         string feat_style = null;
 
-        XmlNodeList folders;
-        XmlNodeList nl_oDocs;
         XmlNode childNode = null;
 
         try
