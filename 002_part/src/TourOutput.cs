@@ -71,8 +71,6 @@ public class TourOutput
         oXMLDoc.XmlResolver = null;
         XmlElement oEl = null;
         XmlElement oELChild = null;
-        XmlElement oELChild2 = null;
-        XmlElement oELChild3 = null;
         XmlElement oELLon = null;
         XmlElement oELLat = null;
         XmlElement oELAlt = null;
@@ -82,7 +80,6 @@ public class TourOutput
         XmlElement oELAltMode = null;
 
         XmlNamespaceManager nsmgr;
-        XmlNodeList oNodeList;
         bool TourFly;
 
         //fly mode check
@@ -202,7 +199,6 @@ public class TourOutput
         {
             oXMLDoc.Load(Out);
             XmlNamespaceManager nsmgr;
-            XmlNodeList oNodeList;
             nsmgr = new XmlNamespaceManager(oXMLDoc.NameTable);
             nsmgr.AddNamespace("gx", "urn:google-kml");
             //Select Elements to add element to
@@ -250,9 +246,9 @@ public class TourOutput
     /// </summary>
     public void CleanKml(string Out)
     {
-        var oReader = new FileStream(Out, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite);
-        var oWriter = new StreamWriter(oReader);
-        StreamReader oSR = new StreamReader(oReader);
+        var oStream = new FileStream(Out, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite);
+        var oWriter = new StreamWriter(oStream);
+        StreamReader oSR = new StreamReader(oStream);
         string strContents = null;
 
         //fix up Tour element
@@ -263,14 +259,13 @@ public class TourOutput
         strContents = strContents.Replace("Tour xmlns:gx", "Tour xmlns");
 
         // The file is rewritten in place from the start.
-        oReader.Position = 0L;
-        oReader.SetLength(strContents.Length);
+        oStream.Position = 0L;
+        oStream.SetLength(strContents.Length);
 
         oWriter.Write(strContents);
         oWriter.Flush();
         oWriter.Close();
-        oReader.Close();
-        oReader = null;
+        oStream.Close();
     }
 
 }
